@@ -492,6 +492,25 @@ Partial Public NotInheritable Class CloudSyncCli
         Return TransformDpapi(data, False)
     End Function
 
+    Private Shared Function TransformDpapi(data As Byte(), protect As Boolean) As Byte()
+        Dim dataIn As New DATA_BLOB With {.cbData = data.Length, .pbData = Marshal.AllocHGlobal(Math.Max(data.Length, 1))}
+        Dim dataOut As New DATA_BLOB
+        Try
+            Marshal.Copy(data, 0, dataIn.pbData, data.Length)
+            ' Flag 1 is CRYPTPROTECT_UI_FORBIDDEN: the command never shows a prompt.
+            Dim done As Boolean = If(protect,
+                CryptProtectData(dataIn, Nothing, IntPtr.Zero, IntPtr.Zero, IntPtr.Zero, 1, dataOut),
+                CryptUnprotectData(dataIn, IntPtr.Zero, IntPtr.Zero, IntPtr.Zero, IntPtr.Zero, 1, dataOut))
+            If Not done Then Throw New CryptographicException(Marshal.GetLastWin32Error())
+            Dim result As Byte() = New Byte(dataOut.cbData - 1) {}
+            Marshal.Copy(dataOut.pbData, result, 0, dataOut.cbData)
+            Return result
+        Finally
+            Marshal.FreeHGlobal(dataIn.pbData)
+            If dataOut.pbData <> IntPtr.Zero Then LocalFree(dataOut.pbData)
+        End Try
+    End Function
+
     Private Shared Sub WriteResponse(path As String, lines As IEnumerable(Of String))
         File.WriteAllLines(path, lines, New UTF8Encoding(False))
     End Sub

@@ -628,6 +628,22 @@ Public Class FrmMain
         Return value.Replace("%", "%25").Replace("|", "%7C").Replace(vbCr, "%0D").Replace(vbLf, "%0A")
     End Function
 
+    ''' <summary>
+    ''' Sends "phone|name" to the caller's window as UTF-16 text in a WM_COPYDATA message. The copy
+    ''' is freed once SendMessageW returns, because the receiver reads it during the call.
+    ''' </summary>
+    Private Sub EnviarContatoParaVB6(ByVal phone As String, ByVal name As String)
+        Dim texto = EncodeField(phone) & "|" & EncodeField(name)
+        Dim dados As New COPYDATASTRUCT()
+        dados.cbData = texto.Length * 2
+        dados.lpData = Marshal.StringToHGlobalUni(texto)
+        Try
+            SendMessageW(hWndDestino, WM_COPYDATA, Handle, dados)
+        Finally
+            Marshal.FreeHGlobal(dados.lpData)
+        End Try
+    End Sub
+
     Private Sub FrmMain_FormClosing(ByVal sender As Object, ByVal e As FormClosingEventArgs) Handles MyBase.FormClosing
         ' Stops polling so no new tick starts while the form closes.
         contatoTimer.Stop()
