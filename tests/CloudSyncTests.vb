@@ -90,6 +90,17 @@ Public Class CloudSyncTests
         Return result
     End Function
 
+    ''' <summary>
+    ''' Machines A and B of the same e-mail, both synced with A's one record.
+    ''' </summary>
+    Private Function SyncedMachines() As Machine()
+        Dim machines = {NewMachine("PC-A"), NewMachine("PC-B")}
+        machines(0).Records("11912345678") = {"11912345678", "Ana", "", "", "", "", ""}
+        machines(0).Run("SYNC")
+        machines(1).Run("SYNC")
+        Return machines
+    End Function
+
     Private Shared Function Ok(message As String, ParamArray changes As String()) As String()
         Return {"EXIT|0", "STATUS|OK", "MESSAGE|" & message}.Concat(changes).ToArray()
     End Function
@@ -122,11 +133,8 @@ Public Class CloudSyncTests
 
     <Fact>
     Public Sub Clear_RemovesTheCloudDataAndAnotherMachineKeepsItsLocalCopy()
-        Dim machineA = NewMachine("PC-A")
-        Dim machineB = NewMachine("PC-B")
-        machineA.Records("11912345678") = {"11912345678", "Ana", "", "", "", "", ""}
-        machineA.Run("SYNC")
-        machineB.Run("SYNC")
+        Dim machines = SyncedMachines()
+        Dim machineA = machines(0), machineB = machines(1)
 
         Assert.Equal(Ok("Dados da nuvem removidos. As fichas locais foram preservadas."), machineA.Run("CLEAR"))
         Assert.Equal(Ok("Cópia local mantida após limpeza da nuvem."), machineB.Run("SYNC"))
@@ -136,11 +144,8 @@ Public Class CloudSyncTests
 
     <Fact>
     Public Sub Sync_RetriesAConflictWithTheStoredVersion()
-        Dim machineA = NewMachine("PC-A")
-        Dim machineB = NewMachine("PC-B")
-        machineA.Records("11912345678") = {"11912345678", "Ana", "", "", "", "", ""}
-        machineA.Run("SYNC")
-        machineB.Run("SYNC")
+        Dim machines = SyncedMachines()
+        Dim machineA = machines(0), machineB = machines(1)
         machineB.Records("11912345678")(1) = "Ana (B)"
         machineB.Run("SYNC")
 
@@ -158,11 +163,8 @@ Public Class CloudSyncTests
 
     <Fact>
     Public Sub Sync_KeepsALocalEditOverADeletionFromAnotherMachine()
-        Dim machineA = NewMachine("PC-A")
-        Dim machineB = NewMachine("PC-B")
-        machineA.Records("11912345678") = {"11912345678", "Ana", "", "", "", "", ""}
-        machineA.Run("SYNC")
-        machineB.Run("SYNC")
+        Dim machines = SyncedMachines()
+        Dim machineA = machines(0), machineB = machines(1)
         machineA.Records.Clear()
         machineA.Run("SYNC")
         machineB.Records("11912345678")(1) = "Ana Maria"
