@@ -10,6 +10,7 @@ Imports Xunit
 ''' The cloud command through CloudSyncCli.Run, against the sync service stand-in in this process.
 ''' </summary>
 Public Class CloudSyncTests
+    Implements IDisposable
 
     Private Const Email As String = "ana@example.com"
     Private Shared ReadOnly Legacy As Encoding = CodePagesEncodingProvider.Instance.GetEncoding(1252)
@@ -23,6 +24,11 @@ Public Class CloudSyncTests
         probe.Stop()
         server = New SyncServer(port)
         Environment.SetEnvironmentVariable("IXNOTRO_SYNC_URL", "http://127.0.0.1:" & port & "/sync/fichas.php")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        server.Dispose()
+        Directory.Delete(root, True)
     End Sub
 
     ''' <summary>

@@ -89,7 +89,7 @@ Namespace Microsoft.Web.WebView2.Core
                     GetProperty("webSocketDebuggerUrl").GetString()
             End Using
             Await socket.ConnectAsync(New Uri(pageUrl), CancellationToken.None)
-            Dim receiving = Task.Run(AddressOf ReceiveLoopAsync)
+            Dim ignored = Task.Run(AddressOf ReceiveLoopAsync)
             Await SendAsync("Page.enable", "{}")
         End Function
 
