@@ -691,6 +691,7 @@ Partial Public NotInheritable Class CloudSyncCli
                 state.Records.TryGetValue(remote.Uid, oldState)
                 Dim currentLocal As LocalRecord = Nothing
                 updatedLocal.TryGetValue(remote.Uid, currentLocal)
+                If oldState Is Nothing AndAlso currentLocal IsNot Nothing Then oldState = New RecordState With {.Phone = currentLocal.Phone, .Hash = remote.ContentHash}
                 Dim localModified As Boolean = oldState IsNot Nothing AndAlso currentLocal IsNot Nothing AndAlso
                     Not String.Equals(ComputeContentHash(currentLocal, cryptoKeys), oldState.Hash, StringComparison.Ordinal)
 

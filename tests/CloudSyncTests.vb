@@ -135,6 +135,12 @@ Public Class CloudSyncTests
                         "D|5521987654321"), machineB.Run("SYNC"))
         Assert.Equal(Ok("Fichas já estavam atualizadas."), machineB.Run("SYNC"))
         Assert.Equal(Ok("Fichas já estavam atualizadas."), machineA.Run("SYNC"))
+
+        ' A machine's own record, never synced, is kept over the cloud's copy of the same phone.
+        Dim machineC = NewMachine("PC-C")
+        machineC.Records("11912345678") = {"11912345678", "José Souza", "", "", "", "", ""}
+        Assert.Equal(Ok("Fichas sincronizadas com segurança.", "D|5521987654321"), machineC.Run("SYNC"))
+        Assert.Equal(Ok("Fichas sincronizadas com segurança.", "U|11912345678|José Souza|||||"), machineB.Run("SYNC"))
     End Sub
 
     <Fact>
