@@ -113,7 +113,7 @@ Public Class FrmMain
             End If
 
             contato.Phone = NormalizePhone(contato.Phone)
-            contato.Name = (If(contato.Name, String.Empty)).Trim()
+            contato.Name = If(contato.Name, String.Empty).Trim()
             If String.IsNullOrWhiteSpace(contato.Phone) Then
                 ultimoContato = ""
                 Return
@@ -171,7 +171,7 @@ Public Class FrmMain
         End If
 
         resultado.Phone = NormalizePhone(resultado.Phone)
-        resultado.Name = (If(resultado.Name, String.Empty)).Trim()
+        resultado.Name = If(resultado.Name, String.Empty).Trim()
         ' No phone: try the name cache first, then a storage search by name. That search returns a
         ' phone only when exactly one stored number matches the name.
         If resultado.Phone = "" Then
